@@ -27,7 +27,7 @@ Module Module1
                 Try
                     Dim lines As String() = File.ReadAllLines(filePath)
                     ' Spaces are removed so each header name can be read as a member, as r.Year.
-                    keys = New List(Of String)(lines(0).Replace(" ", "").Split(","c))
+                    keys = New List(Of String)(lines(0).Replace(" ", "").Split(","c, ControlChars.Tab))
                     Records = New List(Of Object)
 
                     For i = 1 To lines.Length - 1
