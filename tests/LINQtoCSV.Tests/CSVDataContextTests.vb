@@ -1,5 +1,7 @@
 Public Class CSVDataContextTests
 
+    Private Const TwoRecords = "Year,Make,Model" & vbLf & "1997,Ford,E350" & vbLf & "2000,Mercury,Cougar" & vbLf
+
     ' Writes text to a test.csv in a new temporary folder and returns its path.
     Private Shared Function WriteCsv(text As String) As String
         Dim folder = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), Path.GetRandomFileName())).FullName
@@ -14,7 +16,7 @@ Public Class CSVDataContextTests
 
     <Fact>
     Public Sub MainListsEachRecordOfTestCsvInTheCurrentFolder()
-        Dim folder = Path.GetDirectoryName(WriteCsv("Year,Make,Model" & vbLf & "1997,Ford,E350" & vbLf & "2000,Mercury,Cougar" & vbLf))
+        Dim folder = Path.GetDirectoryName(WriteCsv(TwoRecords))
         Dim oldFolder = Directory.GetCurrentDirectory()
         Dim oldOut = Console.Out
         Dim output As New StringWriter()
@@ -33,7 +35,7 @@ Public Class CSVDataContextTests
 
     <Fact>
     Public Sub LoadingGivesOneRecordPerDataLineWithFieldsByHeaderName()
-        Dim records = Load("Year,Make,Model" & vbLf & "1997,Ford,E350" & vbLf & "2000,Mercury,Cougar" & vbLf)
+        Dim records = Load(TwoRecords)
         Assert.Equal(2, records.Count)
         Assert.Equal("E350", CStr(records(0).Model))
         Assert.Equal("Mercury", CStr(records(1).Make))
