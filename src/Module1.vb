@@ -69,7 +69,7 @@ Module Module1
 
             Public Sub AddPair(ByVal key As String, ByVal value As Object)
 
-                If value.[GetType]() = Type.GetType("System.String") Then
+                If value IsNot Nothing AndAlso value.[GetType]() = Type.GetType("System.String") Then
                     If value.ToString().Contains("""") Then
                         ' Drops the first and last characters, then halves doubled quotes: "say
                         ' ""hi""" becomes say "hi".

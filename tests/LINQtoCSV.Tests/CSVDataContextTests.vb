@@ -39,6 +39,10 @@ Public Class CSVDataContextTests
         Assert.Equal(2, records.Count)
         Assert.Equal("E350", CStr(records(0).Model))
         Assert.Equal("Mercury", CStr(records(1).Make))
+        ' A blank or short line leaves the missing fields Nothing.
+        Dim shortLines = Load("Year,Make,Model" & vbLf & vbLf & "1997,Ford" & vbLf)
+        Assert.Null(shortLines(0).Make)
+        Assert.Null(shortLines(1).Model)
     End Sub
 
     <Fact>
@@ -50,9 +54,9 @@ Public Class CSVDataContextTests
     End Sub
 
     <Fact>
-    Public Sub MissingFileAndShortLineThrow()
+    Public Sub MissingFileAndEmptyFileThrow()
         Assert.Throws(Of FileNotFoundException)(Function() New CSVDataContext(Path.Combine(Path.GetTempPath(), Path.GetRandomFileName())))
-        Assert.Throws(Of FormatException)(Function() Load("Year,Make,Model" & vbLf & "1997,Ford" & vbLf))
+        Assert.Throws(Of FormatException)(Function() Load(""))
     End Sub
 
     <Fact>
