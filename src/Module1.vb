@@ -34,8 +34,8 @@ Module Module1
                         Dim record = New Record()
                         ' An odd quote count means a quoted field runs onto the next line, which
                         ' is appended with no line break.
-                        Dim hasQuotesException = lines(i).Where(Function(c) c = """").Count Mod 2 = 1
-                        If hasQuotesException Then
+                        Dim hasOpenQuote = lines(i).Where(Function(c) c = """").Count Mod 2 = 1
+                        If hasOpenQuote Then
                             lines(i) = lines(i) & lines(i + 1)
                         End If
                         ' Splits on a tab or comma only when an even number of quotes follows it
@@ -46,7 +46,7 @@ Module Module1
                             record.AddPair(keys(j), currentLine(j))
                         Next
                         ' Skips the line already merged above.
-                        If hasQuotesException Then
+                        If hasOpenQuote Then
                             i += 1
                         End If
                         Records.Add(record)
